@@ -78,6 +78,11 @@ Public Class Form1
     Private Sub DownloadFileCompletedCallback(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
         RemoveHandler wc.DownloadProgressChanged, AddressOf DownloadProgressChangedCallback
         RemoveHandler wc.DownloadFileCompleted, AddressOf DownloadFileCompletedCallback
+        If e.Error IsNot Nothing Then
+            MsgBox(e.Error.Message)
+            Me.Close()
+            Exit Sub
+        End If
         Shell(System.Windows.Forms.Application.StartupPath & "\light2012.exe", 1, False)
         End
     End Sub
@@ -182,7 +187,7 @@ Public Class Form1
             sr.Close()
         End If
         verificaversao = True
-        If versaosite.Length > 0 And versaosite <> "99999" Then
+        If Len(versaosite) > 0 And versaosite <> "99999" Then
             If LCase(versaosite) <> LCase(versaolocal) Then
                 Me.Text = "Aguarde, Atualizando a Versão do Sistema"
                 verificaversao = False
@@ -278,8 +283,9 @@ Public Class Form1
         If Len(vconexao) = 0 Then
             vconexao = sconexaolocal
         End If
+        Dim myConnection As System.Data.OleDb.OleDbConnection = Nothing
         Try
-            Dim myConnection As New System.Data.OleDb.OleDbConnection(vconexao)
+            myConnection = New System.Data.OleDb.OleDbConnection(vconexao)
             myConnection.Open()
             Dim myCommand As New System.Data.OleDb.OleDbCommand(instrucao, myConnection)
             myCommand.ExecuteNonQuery()
@@ -288,6 +294,7 @@ Public Class Form1
             rodacomandoa = True
         Catch ex As Exception
             rodacomandoa = False
+            If myConnection IsNot Nothing Then myConnection.Dispose()
         End Try
 
     End Function
@@ -295,8 +302,9 @@ Public Class Form1
         If Len(vconexao) = 0 Then
             vconexao = sconexao
         End If
+        Dim myConnection As MySql.Data.MySqlClient.MySqlConnection = Nothing
         Try
-            Dim myConnection As New MySql.Data.MySqlClient.MySqlConnection(vconexao)
+            myConnection = New MySql.Data.MySqlClient.MySqlConnection(vconexao)
             myConnection.Open()
             Dim myCommand As New MySqlCommand(instrucao, myConnection)
             myCommand.ExecuteNonQuery()
@@ -305,6 +313,7 @@ Public Class Form1
             rodacomando = True
         Catch ex As Exception
             rodacomando = False
+            If myConnection IsNot Nothing Then myConnection.Dispose()
             MsgBox(ex.Message)
 
         End Try

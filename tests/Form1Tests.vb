@@ -42,15 +42,19 @@ Public Class Form1Tests
         Return frm
     End Function
 
-    ' The form thread's messages during a download: runs what the download posts to it, but in place of its end,
-    ' which launches the program and ends the process, notes that the download ended.
+    ' The form thread's messages during a download: runs what the download posts to it, but in place of the end of a
+    ' download that succeeded, which launches the program and ends the process, notes that the download ended.
     Private Class SemFim
         Inherits SynchronizationContext
         Private ReadOnly fila As New Concurrent.BlockingCollection(Of Action)
         Private terminou As Boolean
 
         Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
-            If TypeOf state Is ComponentModel.AsyncCompletedEventArgs Then fila.Add(Sub() terminou = True) Else fila.Add(Sub() d(state))
+            Dim fim As ComponentModel.AsyncCompletedEventArgs = TryCast(state, ComponentModel.AsyncCompletedEventArgs)
+            fila.Add(Sub()
+                         If fim Is Nothing OrElse fim.Error IsNot Nothing Then d(state)
+                         terminou = fim IsNot Nothing
+                     End Sub)
         End Sub
 
         Public Sub Esperar()
@@ -163,6 +167,17 @@ Public Class Form1Tests
                        download.Esperar()
                        Assert.True(Parado().verificaversao())
                    End Sub)
+            Dim frmfalha As atualizador.Form1 = Nothing
+            Assert.NotEqual("", NaTela(Sub()
+                                           frmfalha = Parado()
+                                           Dim falha As New SemFim
+                                           SynchronizationContext.SetSynchronizationContext(falha)
+                                           SemSite(Sub()
+                                                       frmfalha.baixaversao()
+                                                       falha.Esperar()
+                                                   End Sub)
+                                       End Sub))
+            Assert.True(frmfalha.IsDisposed)
         Finally
             File.Delete(programa)
         End Try
