@@ -68,7 +68,7 @@ Public Class Form1
 
         Catch ex As Exception
 
-            Shell(System.Windows.Forms.Application.StartupPath & "\light2012.exe", 1, False)
+            Shell(System.Windows.Forms.Application.StartupPath & "\light2012.exe", AppWinStyle.NormalFocus, False)
             End
         End Try
     End Sub
@@ -83,7 +83,7 @@ Public Class Form1
             Me.Close()
             Exit Sub
         End If
-        Shell(System.Windows.Forms.Application.StartupPath & "\light2012.exe", 1, False)
+        Shell(System.Windows.Forms.Application.StartupPath & "\light2012.exe", AppWinStyle.NormalFocus, False)
         End
     End Sub
     Public Function validacliente() As Boolean
@@ -324,7 +324,7 @@ Public Class Form1
         Timer1.Enabled = False
         If validacliente() = True Then
             If verificaversao() = True Then
-                Shell(System.Windows.Forms.Application.StartupPath & "\light2012.exe", 1, False)
+                Shell(System.Windows.Forms.Application.StartupPath & "\light2012.exe", AppWinStyle.NormalFocus, False)
                 End
             Else
                 baixaversao()
