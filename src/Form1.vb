@@ -154,16 +154,12 @@ Public Class Form1
     End Function
 
     Public Function verificaversao() As Boolean
-        Dim myFileVersionInfo2 As FileVersionInfo
         Dim versaolocal As String = ""
         Try
-            myFileVersionInfo2 = FileVersionInfo.GetVersionInfo(Application.StartupPath & "\light2012.exe")
-            versaolocal = myFileVersionInfo2.FileVersion
+            versaolocal = FileVersionInfo.GetVersionInfo(Application.StartupPath & "\light2012.exe").FileVersion
         Catch ex As Exception
 
         End Try
-        Dim linha As String
-        Dim dados As StreamReader
         Dim path As String
         Dim link As String = "http://www.evritor.com.br/versao/exec/versaoatual.txt"
         path = Application.StartupPath & "\versaoatual.txt"
@@ -182,8 +178,7 @@ Public Class Form1
 
         If File.Exists(path) Then
             Dim sr As New StreamReader(path)
-            linha = sr.ReadLine
-            versaosite = linha
+            versaosite = sr.ReadLine
             sr.Close()
         End If
         verificaversao = True
